@@ -409,7 +409,7 @@ Public Class IFCHelper
                                                     Optional replaceStrs As Dictionary(Of String, String) = Nothing) As String
         If str <> String.Empty Then
             If replaceStrs?.Count > 0 Then
-                For Each replace In replaceStrs
+                For Each replace As KeyValuePair(Of String, String) In replaceStrs
                     str = str.Replace(replace.Key, replace.Value)
                 Next
             End If

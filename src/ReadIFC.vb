@@ -239,7 +239,7 @@ Public Class ReadIFC
                                 If Not ReadIFC2D.ContainsKey(newIFCelement.ElementType) Then
                                     ReadIFC2D.Add(newIFCelement.ElementType, New List(Of TorterioIfcElement))
                                 End If
-                                ReadIFC2D(newIFCelement.ElementType).Add(newIFCelement)
+                                ReadIFC2D.Item(newIFCelement.ElementType).Add(newIFCelement)
                             End If
 
 
