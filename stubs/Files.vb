@@ -9,9 +9,5 @@ Namespace Xbim.Ifc
         Public Sub SaveAs(fileName As String, storageType As StorageType, Optional progress As Object = Nothing)
             Throw New NotImplementedException()
         End Sub
-
-        Public Function InsertCopy(Of T As IPersistEntity)(toCopy As T, mappings As XbimInstanceHandleMap, propTransform As PropertyTranformDelegate, includeInverses As Boolean) As T
-            Throw New NotImplementedException()
-        End Function
     End Class
 End Namespace
