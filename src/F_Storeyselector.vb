@@ -24,6 +24,7 @@ Public Class F_Storeyselector
     End Sub
 
     Private Sub cmdCancel_Click(sender As Object, e As EventArgs) Handles cmdCancel.Click
-
+        lstStoreys.DataSource = Nothing
+        Me.Close()
     End Sub
 End Class

@@ -113,9 +113,9 @@ Public Class IFCHelper
 
         If product IsNot Nothing Then
             Dim ifcPropSingleValues = (From r In product.IsDefinedBy
-                                       Where TypeOf r.RelatingPropertyDefinition Is IIfcPropertySet AndAlso
-                                             r.Name?.ToString.ToLower = propertyName.ToLower
+                                       Where TypeOf r.RelatingPropertyDefinition Is IIfcPropertySet
                                        From p In CType(r.RelatingPropertyDefinition, IIfcPropertySet).HasProperties
+                                       Where p.Name?.ToString.ToLower = propertyName.ToLower
                                        Select p).OfType(Of IIfcPropertySingleValue)()
             If ifcPropSingleValues IsNot Nothing AndAlso ifcPropSingleValues.Count > 0 Then
                 result = If(ifcPropSingleValues(0).NominalValue IsNot Nothing, ifcPropSingleValues(0).NominalValue.ToString, String.Empty)
