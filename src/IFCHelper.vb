@@ -380,7 +380,7 @@ Public Class IFCHelper
     Public Shared Function AddOpening(parent As IfcElement, opening As IfcProduct) As Boolean
         Dim result As Boolean = False
         If parent IsNot Nothing AndAlso opening IsNot Nothing Then
-
+            result = Create.IfcRelVoidsElement(parent.Model, parent, opening) IsNot Nothing
         End If
 
         Return result
