@@ -33,7 +33,7 @@ Namespace Xbim.Ifc
             Dim result = CType(Activator.CreateInstance(type), PersistEntity)
             Instances.Add(result, Instances.NextLabel)
             If relatedOnly Is Nothing Then map.Copies.Add(source.EntityLabel, result)
-            For Each name In CType(Attribute.GetCustomAttribute(type, GetType(StepAttributesAttribute)), StepAttributesAttribute).Names
+            For Each name In StepFile.AttributeNames(type)
                 If name = "-" OrElse name = "*" Then Continue For
                 Dim info = type.GetProperty(name)
                 Dim value = If(transform Is Nothing, info.GetValue(source), transform(New ExpressMetaProperty With {.PropertyInfo = info}, source))
