@@ -435,7 +435,7 @@ Public Class ReadIFC
             Dim radius As Double = circle.Radius.Value
             Dim locP As XbimPoint3D = zmatrix.Transform(location)
             Dim circlePoly As New TorterioPolygon
-            circlePoly.AddSegment(New CurveHelper(New XbimPoint3D, New XbimPoint3D, location, 0.0, 360.0, radius))
+            circlePoly.AddSegment(New CurveHelper(New XbimPoint3D, New XbimPoint3D, locP, 0.0, 360.0, radius))
 
             IfcAreaSolidToPolys.Add(circlePoly)
 
@@ -779,6 +779,11 @@ Public Class ReadIFC
 
     Public Shared Function IfcFaceBasedSurfaceModelToPolys(product As IfcProduct, item As IfcFaceBasedSurfaceModel, matrix As XbimMatrix3D) As List(Of TorterioPolygon)
         Dim polys As New List(Of TorterioPolygon)
+        For Each faceSet As IfcConnectedFaceSet In item.FbsmFaces
+            For Each f As IfcFace In faceSet.CfsFaces
+                polys.AddRange(IfcFaceToCad(product, f, matrix))
+            Next
+        Next
         Return polys
     End Function
 

@@ -42,4 +42,29 @@ Public Class ReadTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ReadIFC2DPlacesEveryKindOfShapeThroughItsPlacements()
+        Dim read = ReadIFC.ReadIFC2D(File)
+        ' The door's placement turns its rectangle a quarter counter-clockwise.
+        Assert.Equal("2,0,3 2,1,3 1.8,1,3 1.8,0,3", Pts(Named(read, T.Door, "D1")))
+        ' A polyline, then an arc centred on the circle, its trims in degrees, turned by RefDirection (-1, 0).
+        Dim space = Named(read, T.Space, "R1")
+        Assert.Equal("2,10,3 -2,10,3 0,10,3", Pts(space))
+        Dim arc = space.Polygons.Single.Segments(2)
+        Assert.True(arc.IsArc)
+        Assert.Equal(Math.PI, arc.StartAngle, 9)
+        Assert.Equal(2 * Math.PI, arc.EndAngle, 9)
+        Dim circle = Named(read, T.ElementProxy, "Column").Polygons.Single.Segments.Single
+        Assert.Equal(New XbimPoint3D(21, 0, 3), circle.Center)
+        Assert.Equal(0.3, circle.Radius)
+        Dim beam = Named(read, T.ElementProxy, "Beam").Polygons.Single.Segments
+        Assert.Equal(12, beam.Count)
+        Assert.Equal(0.2, beam.Max(Function(s) s.StartPoint.X) - beam.Min(Function(s) s.StartPoint.X), 9)
+        Assert.Equal(0.3, beam.Max(Function(s) s.StartPoint.Y) - beam.Min(Function(s) s.StartPoint.Y), 9)
+        ' A brep keeps the face's Z; surface models, the face-based one through a mapped item, drop it.
+        Assert.Equal("0,0,4 1,0,4 0,1,4", Pts(Named(read, T.Wall, "Brep")))
+        Assert.Equal("0,0,3 1,0,3 0,1,3", Pts(read(T.Window).Single))
+        Assert.Equal("21,2,3 22,2,3 21,3,3", Pts(Named(read, T.ElementProxy, "Map")))
+    End Sub
+
 End Class
