@@ -1,5 +1,3 @@
-Imports System.Windows.Forms
-
 ''' <summary> Jobs 12 and 13: the storey dialog and the property lookup by name. </summary>
 Public Class DialogTests
 

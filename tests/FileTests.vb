@@ -1,6 +1,3 @@
-Imports System.IO
-Imports GeomKernel = TORTERIO.GeomKernel
-
 ''' <summary> Job 9 and the IFC files that the stand-in writes and reads. </summary>
 Public Class FileTests
 

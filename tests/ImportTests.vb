@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary> Jobs 18, 20 and 21: relating openings and copying named elements from other IFC files. </summary>
 Public Class ImportTests
 

@@ -1,5 +1,3 @@
-Imports T = TORTERIO.IFCHelper.ElementType
-
 ''' <summary> Jobs 10 and 11: an IFC file read back storey by storey as 2D polygons. </summary>
 Public Class ReadTests
 
@@ -10,25 +8,25 @@ Public Class ReadTests
         Return String.Join(" | ", e.Polygons.Select(Function(p) String.Join(" ", p.Segments.Select(Function(s) String.Format(Globalization.CultureInfo.InvariantCulture, "{0:0.###},{1:0.###},{2:0.###}", s.StartPoint.X, s.StartPoint.Y, s.StartPoint.Z)))))
     End Function
 
-    Private Shared Function Named(read As Dictionary(Of T, List(Of TorterioIfcElement)), type As T, name As String) As TorterioIfcElement
+    Private Shared Function Named(read As Dictionary(Of IFCHelper.ElementType, List(Of TorterioIfcElement)), type As IFCHelper.ElementType, name As String) As TorterioIfcElement
         Return read(type).Single(Function(e) e.Friendlyname = name)
     End Function
 
     <Fact>
     Public Sub ReadIFC2DGivesTheElementsPerTypeWithStoreyPropertiesAndWorldPolygons()
         Dim read = ReadIFC.ReadIFC2D(File)
-        Assert.Equal({"Wall 2", "Door 1", "Window 1", "Space 1", "ElementProxy 3"}, {T.Wall, T.Door, T.Window, T.Space, T.ElementProxy}.Select(Function(k) k.ToString & " " & read(k).Count))
+        Assert.Equal({"Wall 2", "Door 1", "Window 1", "Space 1", "ElementProxy 3"}, {IFCHelper.ElementType.Wall, IFCHelper.ElementType.Door, IFCHelper.ElementType.Window, IFCHelper.ElementType.Space, IFCHelper.ElementType.ElementProxy}.Select(Function(k) k.ToString & " " & read(k).Count))
         Assert.Equal(5, read.Count)
-        Dim wall = Named(read, T.Wall, "W1")
+        Dim wall = Named(read, IFCHelper.ElementType.Wall, "W1")
         Assert.Equal("IfcWallStandardCase", wall.IFCTypename)
         Assert.Equal(0.0, wall.StoreyYOffset)
         Assert.Equal(New Dictionary(Of String, String) From {{"Fire", "F90"}, {"TORTERIO_BUILDING_STOREY", "EG"}, {"Globalid", "W"}}, wall.Properties)
         Assert.Equal("10,5,3 14,5,3 14,5.2,3 10,5.2,3", Pts(wall))
-        Assert.Equal("Room", Named(read, T.Space, "R1").Properties("LongName"))
+        Assert.Equal("Room", Named(read, IFCHelper.ElementType.Space, "R1").Properties("LongName"))
 
         Dim doors = ReadIFC.ReadIFC2D(File, New List(Of Type) From {GetType(IfcDoor)})
         Assert.Equal("D1", doors.Single.Value.Single.Properties("Name"))
-        Assert.Equal("F90", doors(T.Door).Single.Properties("Fire"))
+        Assert.Equal("F90", doors(IFCHelper.ElementType.Door).Single.Properties("Fire"))
     End Sub
 
     <Fact>
@@ -46,25 +44,25 @@ Public Class ReadTests
     Public Sub ReadIFC2DPlacesEveryKindOfShapeThroughItsPlacements()
         Dim read = ReadIFC.ReadIFC2D(File)
         ' The door's placement turns its rectangle a quarter counter-clockwise.
-        Assert.Equal("2,0,3 2,1,3 1.8,1,3 1.8,0,3", Pts(Named(read, T.Door, "D1")))
+        Assert.Equal("2,0,3 2,1,3 1.8,1,3 1.8,0,3", Pts(Named(read, IFCHelper.ElementType.Door, "D1")))
         ' A polyline, then an arc centred on the circle, its trims in degrees, turned by RefDirection (-1, 0).
-        Dim space = Named(read, T.Space, "R1")
+        Dim space = Named(read, IFCHelper.ElementType.Space, "R1")
         Assert.Equal("2,10,3 -2,10,3 0,10,3", Pts(space))
         Dim arc = space.Polygons.Single.Segments(2)
         Assert.True(arc.IsArc)
         Assert.Equal(Math.PI, arc.StartAngle, 9)
         Assert.Equal(2 * Math.PI, arc.EndAngle, 9)
-        Dim circle = Named(read, T.ElementProxy, "Column").Polygons.Single.Segments.Single
+        Dim circle = Named(read, IFCHelper.ElementType.ElementProxy, "Column").Polygons.Single.Segments.Single
         Assert.Equal(New XbimPoint3D(21, 0, 3), circle.Center)
         Assert.Equal(0.3, circle.Radius)
-        Dim beam = Named(read, T.ElementProxy, "Beam").Polygons.Single.Segments
+        Dim beam = Named(read, IFCHelper.ElementType.ElementProxy, "Beam").Polygons.Single.Segments
         Assert.Equal(12, beam.Count)
         Assert.Equal(0.2, beam.Max(Function(s) s.StartPoint.X) - beam.Min(Function(s) s.StartPoint.X), 9)
         Assert.Equal(0.3, beam.Max(Function(s) s.StartPoint.Y) - beam.Min(Function(s) s.StartPoint.Y), 9)
         ' A brep keeps the face's Z; surface models, the face-based one through a mapped item, drop it.
-        Assert.Equal("0,0,4 1,0,4 0,1,4", Pts(Named(read, T.Wall, "Brep")))
-        Assert.Equal("0,0,3 1,0,3 0,1,3", Pts(read(T.Window).Single))
-        Assert.Equal("21,2,3 22,2,3 21,3,3", Pts(Named(read, T.ElementProxy, "Map")))
+        Assert.Equal("0,0,4 1,0,4 0,1,4", Pts(Named(read, IFCHelper.ElementType.Wall, "Brep")))
+        Assert.Equal("0,0,3 1,0,3 0,1,3", Pts(read(IFCHelper.ElementType.Window).Single))
+        Assert.Equal("21,2,3 22,2,3 21,3,3", Pts(Named(read, IFCHelper.ElementType.ElementProxy, "Map")))
     End Sub
 
 End Class
