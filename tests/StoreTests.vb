@@ -1,5 +1,3 @@
-Imports GeomKernel = TORTERIO.GeomKernel
-
 ''' <summary> Jobs 1-8: the model that TORTERIOIfcStore builds. </summary>
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 Public Class StoreTests
