@@ -3,24 +3,16 @@ Public Class FileTests
 
     Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "torterio-files")
 
-    Private Shared Function Square(x As Double) As GeomKernel.TORTERIOPolygon
-        Dim poly As New GeomKernel.TORTERIOPolygon
-        poly.Points.Add(New GeomKernel.TORTERIOPoint With {.x = x, .y = 0})
-        poly.Points.Add(New GeomKernel.TORTERIOPoint With {.x = x + 1, .y = 0})
-        poly.Points.Add(New GeomKernel.TORTERIOPoint With {.x = x + 1, .y = 1})
-        Return poly
-    End Function
-
     ''' <summary> A building with a room, a wall, a door, a window, a slab and a table, with properties. </summary>
-    Friend Shared Function Building() As TORTERIOIfcStore
+    Private Shared Function Building() As TORTERIOIfcStore
         Dim store As New TORTERIOIfcStore("Haus")
-        Dim props = New Dictionary(Of String, String) From {{"RAUM_BEZEICHNUNG", "Büro 'A'"}, {"RAUM_ID", "R1"}}
+        Dim props = Kv("RAUM_BEZEICHNUNG", "Büro 'A'", "RAUM_ID", "R1")
         store.addBuilding("Main")
-        store.addRoom("Main", Square(0), 2.5, props)
-        store.addWall("Main", Square(2), 0, 3, props)
-        store.addDoor("Main", Square(4), 2.1, props)
-        store.addWindow("Main", Square(6), 0.9, 2.1, props)
-        store.addSlab("Main", Square(8), -0.2, 0, props)
+        store.addRoom("Main", Poly(0, 0, 1, 0, 1, 1), 2.5, props)
+        store.addWall("Main", Poly(2, 0, 3, 0, 3, 1), 0, 3, props)
+        store.addDoor("Main", Poly(4, 0, 5, 0, 5, 1), 2.1, props)
+        store.addWindow("Main", Poly(6, 0, 7, 0, 7, 1), 0.9, 2.1, props)
+        store.addSlab("Main", Poly(8, 0, 9, 0, 9, 1), -0.2, 0, props)
         store.addTableTest("Main", New GeomKernel.TORTERIOPoint With {.x = 1, .y = 2}, 0, 0.75, props)
         Return store
     End Function

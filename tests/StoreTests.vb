@@ -2,14 +2,6 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 Public Class StoreTests
 
-    Private Shared Function Poly(ParamArray xy As Double()) As GeomKernel.TORTERIOPolygon
-        Dim result As New GeomKernel.TORTERIOPolygon
-        For i = 0 To xy.Length - 1 Step 2
-            result.Points.Add(New GeomKernel.TORTERIOPoint With {.x = xy(i), .y = xy(i + 1), .z = 0.5})
-        Next
-        Return result
-    End Function
-
     Private Shared Function NewStore() As TORTERIOIfcStore
         NewStore = New TORTERIOIfcStore("P")
         NewStore.addBuilding("MAIN")
@@ -167,6 +159,15 @@ Friend Module Kit
     ''' <summary> The xBIM model behind a TORTERIOIfcStore. </summary>
     Function Model(s As TORTERIOIfcStore) As IfcStore
         Return GetType(TORTERIOIfcStore).GetField("m_IfcStore", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(s)
+    End Function
+
+    ''' <summary> A CAD polygon from x, y pairs, at z 0.5. </summary>
+    Function Poly(ParamArray xy As Double()) As GeomKernel.TORTERIOPolygon
+        Dim result As New GeomKernel.TORTERIOPolygon
+        For i = 0 To xy.Length - 1 Step 2
+            result.Points.Add(New GeomKernel.TORTERIOPoint With {.x = xy(i), .y = xy(i + 1), .z = 0.5})
+        Next
+        Return result
     End Function
 
     Function Kv(ParamArray pairs As String()) As Dictionary(Of String, String)
