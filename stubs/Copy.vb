@@ -34,7 +34,7 @@ Namespace Xbim.Ifc
             Instances.Add(result, Instances.NextLabel)
             If relatedOnly Is Nothing Then map.Copies.Add(source.EntityLabel, result)
             For Each name In StepFile.AttributeNames(type)
-                If name = "-" OrElse name = "*" Then Continue For
+                If Not StepFile.IsModelled(name) Then Continue For
                 Dim info = type.GetProperty(name)
                 Dim value = If(transform Is Nothing, info.GetValue(source), transform(New ExpressMetaProperty With {.PropertyInfo = info}, source))
                 If TypeOf value Is IList Then

@@ -26,6 +26,11 @@ Namespace Xbim.Ifc
             Return entityType.GetCustomAttribute(Of StepAttributesAttribute)(False).Names
         End Function
 
+        ''' <summary> False for a position that the stand-in does not model ("-") or that is derived ("*"). </summary>
+        Friend Shared Function IsModelled(name As String) As Boolean
+            Return name <> "-" AndAlso name <> "*"
+        End Function
+
         Private Shared Function EntityTypes() As Dictionary(Of String, Type)
             If m_EntityTypes Is Nothing Then
                 m_EntityTypes = GetType(StepFile).Assembly.GetTypes().Where(Function(t) Not t.IsAbstract AndAlso t.GetCustomAttribute(Of StepAttributesAttribute)(False) IsNot Nothing).
@@ -44,9 +49,9 @@ Namespace Xbim.Ifc
                                           Quote(DateTime.Now.ToString("yyyy-MM-ddTHH:mm:ss", Invariant)), Quote(Trim(c.EditorsGivenName & " " & c.EditorsFamilyName)),
                                           Quote(c.EditorsOrganisationName), Quote(c.ApplicationDevelopersName), Quote(Trim(c.ApplicationFullName & " " & c.ApplicationVersion))))
             text.AppendLine("FILE_SCHEMA(('IFC2X3'));").AppendLine("ENDSEC;").AppendLine("DATA;")
-            For Each entity In store.Instances.Items.OrderBy(Function(e) e.EntityLabel)
+            For Each entity In store.Instances.Items
                 Dim type = entity.GetType()
-                Dim values = AttributeNames(type).Select(Function(name) If(name = "*", "*", If(name = "-", "$", FormatAttribute(type.GetProperty(name), entity))))
+                Dim values = AttributeNames(type).Select(Function(name) If(IsModelled(name), FormatAttribute(type.GetProperty(name), entity), If(name = "*", "*", "$")))
                 text.Append("#"c).Append(entity.EntityLabel).Append("="c).Append(type.Name.ToUpperInvariant).Append("("c).Append(String.Join(",", values)).AppendLine(");")
             Next
             text.AppendLine("ENDSEC;").AppendLine("END-ISO-10303-21;")
@@ -335,8 +340,7 @@ Namespace Xbim.Ifc
             For Each record In records
                 Dim names = AttributeNames(record.Key.GetType())
                 For i = 0 To Math.Min(names.Length, record.Value.Count) - 1
-                    Dim prop = If(names(i).Length > 1, record.Key.GetType().GetProperty(names(i)), Nothing)
-                    If prop IsNot Nothing Then SetAttribute(record.Key, prop, record.Value(i), entities)
+                    If IsModelled(names(i)) Then SetAttribute(record.Key, record.Key.GetType().GetProperty(names(i)), record.Value(i), entities)
                 Next
             Next
         End Sub
