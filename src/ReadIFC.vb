@@ -462,6 +462,11 @@ Public Class ReadIFC
             Dim p11 As New XbimPoint3D(p10.X, p10.Y - iod + 2 * ifd, 0)
             Dim p12 As New XbimPoint3D(p11.X - iow / 2 + iwt / 2, p11.Y, 0)
 
+            p1 = zmatrix.Transform(p1) : p2 = zmatrix.Transform(p2) : p3 = zmatrix.Transform(p3)
+            p4 = zmatrix.Transform(p4) : p5 = zmatrix.Transform(p5) : p6 = zmatrix.Transform(p6)
+            p7 = zmatrix.Transform(p7) : p8 = zmatrix.Transform(p8) : p9 = zmatrix.Transform(p9)
+            p10 = zmatrix.Transform(p10) : p11 = zmatrix.Transform(p11) : p12 = zmatrix.Transform(p12)
+
             Dim poly1 As New TorterioPolygon
 
             poly1.AddSegment(New CurveHelper(p1, p2))
@@ -554,7 +559,7 @@ Public Class ReadIFC
                             endWinkel += IFCMath.DegreeToRad(-90.0)
                         End If
 
-                        poly.AddSegment(New CurveHelper(centerP, centerP, centerP, startWinkel, endWinkel))
+                        poly.AddSegment(New CurveHelper(centerP, centerP, centerP, startWinkel, endWinkel, basisCircle.Radius.Value))
 
                     End If
 

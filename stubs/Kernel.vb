@@ -43,7 +43,6 @@ Namespace Xbim.Ifc2x3.Kernel
             Dim rel = ModelInstances(Of IfcRelAggregates).FirstOrDefault(Function(r) r.RelatingObject Is Me)
             If rel Is Nothing Then
                 rel = CType(Model, IfcStore).Instances.New(Of IfcRelAggregates)()
-                rel.GlobalId = IfcGloballyUniqueId.FromGuid(Guid.NewGuid)
                 rel.RelatingObject = Me
             End If
             rel.RelatedObjects.Add(child)
@@ -219,7 +218,6 @@ Namespace Xbim.Ifc2x3.ProductExtension
             Dim rel = ModelInstances(Of IfcRelContainedInSpatialStructure).FirstOrDefault(Function(r) r.RelatingStructure Is Me)
             If rel Is Nothing Then
                 rel = CType(Model, IfcStore).Instances.New(Of IfcRelContainedInSpatialStructure)()
-                rel.GlobalId = IfcGloballyUniqueId.FromGuid(Guid.NewGuid)
                 rel.RelatingStructure = Me
             End If
             rel.RelatedElements.Add(element)

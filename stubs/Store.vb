@@ -50,10 +50,11 @@ Namespace Xbim.Ifc
             m_Model = model
         End Sub
 
-        ''' <summary> Makes an entity of T with the next label; edits need an open transaction. </summary>
+        ''' <summary> Makes an entity of T with the next label, an IfcRoot with a new GlobalId; edits need an open transaction. </summary>
         Public Function [New](Of T As IInstantiableEntity)() As T
             If m_Model.CurrentTransaction Is Nothing Then Throw New InvalidOperationException("Model edits need an open transaction.")
             Dim entity = CType(Activator.CreateInstance(GetType(T)), PersistEntity)
+            If TypeOf entity Is IfcRoot Then CType(entity, IfcRoot).GlobalId = IfcGloballyUniqueId.FromGuid(Guid.NewGuid)
             Add(entity, NextLabel)
             Return CType(CObj(entity), T)
         End Function

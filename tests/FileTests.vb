@@ -35,6 +35,7 @@ Public Class FileTests
         System.IO.File.WriteAllText(file, "old")
         store.Save(file, True)
         Assert.Contains("IFCWALLSTANDARDCASE", System.IO.File.ReadAllText(file))
+        Assert.DoesNotMatch("IFCREL\w*\(\$", System.IO.File.ReadAllText(file))
         Assert.Equal("Invalid Filename", Assert.Throws(Of Exception)(Sub() store.Save("", True)).Message)
         Assert.Equal("Invalid folder in Filename", Assert.Throws(Of Exception)(Sub() store.Save(Path.Combine(Folder, "missing", "x.ifc"), True)).Message)
     End Sub

@@ -52,6 +52,7 @@ Public Class ReadTests
         Assert.True(arc.IsArc)
         Assert.Equal(Math.PI, arc.StartAngle, 9)
         Assert.Equal(2 * Math.PI, arc.EndAngle, 9)
+        Assert.Equal(2.0, arc.Radius)
         Dim circle = Named(read, IFCHelper.ElementType.ElementProxy, "Column").Polygons.Single.Segments.Single
         Assert.Equal(New XbimPoint3D(21, 0, 3), circle.Center)
         Assert.Equal(0.3, circle.Radius)
@@ -59,6 +60,7 @@ Public Class ReadTests
         Assert.Equal(12, beam.Count)
         Assert.Equal(0.2, beam.Max(Function(s) s.StartPoint.X) - beam.Min(Function(s) s.StartPoint.X), 9)
         Assert.Equal(0.3, beam.Max(Function(s) s.StartPoint.Y) - beam.Min(Function(s) s.StartPoint.Y), 9)
+        Assert.Equal("9.9,4.85,3", Pts(Named(read, IFCHelper.ElementType.ElementProxy, "Beam")).Split(" "c)(0))
         ' A brep keeps the face's Z; surface models, the face-based one through a mapped item, drop it.
         Assert.Equal("0,0,4 1,0,4 0,1,4", Pts(Named(read, IFCHelper.ElementType.Wall, "Brep")))
         Assert.Equal("0,0,3 1,0,3 0,1,3", Pts(read(IFCHelper.ElementType.Window).Single))
