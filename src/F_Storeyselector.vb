@@ -12,10 +12,11 @@ Public Class F_Storeyselector
     ''' none is selected. Storeys are listed by Name.
     ''' </summary>
     Public Shared Function SelectStorey(ByVal storeys As List(Of IfcBuildingStorey)) As IfcBuildingStorey
-        Dim dlg As New F_Storeyselector
-        dlg.lstStoreys.DataSource = storeys
-        dlg.ShowDialog()
-        Return dlg.lstStoreys.SelectedItem
+        Using dlg As New F_Storeyselector
+            dlg.lstStoreys.DataSource = storeys
+            dlg.ShowDialog()
+            Return dlg.lstStoreys.SelectedItem
+        End Using
     End Function
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click

@@ -148,8 +148,7 @@ Public Class ReadIFC
                                 If allStoreyChilds?.Count > 0 Then
                                     ' This finds the storey whose child list holds this very
                                     ' instance, compared by reference, and stores that storey's
-                                    ' GlobalId on the element. Exit For leaves only the inner
-                                    ' loop.
+                                    ' GlobalId on the element. The first such storey wins.
                                     For Each treeElement As KeyValuePair(Of IIfcBuildingStorey, List(Of Xbim.Common.IPersistEntity)) In allStoreyChilds
                                         If treeElement.Value?.Count > 0 Then
                                             For Each element As IPersistEntity In treeElement.Value
@@ -160,6 +159,7 @@ Public Class ReadIFC
                                                 End If
                                             Next
                                         End If
+                                        If newIFCelement.Properties.ContainsKey("TORTERIO_BUILDING_STOREY") Then Exit For
                                     Next
                                 End If
 
@@ -259,6 +259,8 @@ Public Class ReadIFC
                 ' 1000000.
                 storeyOffsetY += 500000.0
             Next
+
+            m.Dispose()
 
         Catch ex As Exception
 
@@ -545,15 +547,15 @@ Public Class ReadIFC
                         End If
 
                         ' This needs an exact match. A RefDirection of (-1, 0) adds 180° to both
-                        ' angles, one of (0, -1) adds -90°, and any other direction leaves the
-                        ' angles unchanged.
-                        If CType(basisCircle.Position, IfcAxis2Placement2D).RefDirection.X = -1 Then
+                        ' angles, one of (0, -1) adds -90°, and any other direction, or none,
+                        ' leaves the angles unchanged.
+                        If CType(basisCircle.Position, IfcAxis2Placement2D).RefDirection?.X = -1 Then
                             'oben oder unten links - umdrehen um 180° = pi im rad
                             startWinkel += IFCMath.DegreeToRad(180.0)
                             endWinkel += IFCMath.DegreeToRad(180.0)
                         End If
 
-                        If CType(basisCircle.Position, IfcAxis2Placement2D).RefDirection.Y = -1 Then
+                        If CType(basisCircle.Position, IfcAxis2Placement2D).RefDirection?.Y = -1 Then
                             'rechts
                             startWinkel += IFCMath.DegreeToRad(-90.0)
                             endWinkel += IFCMath.DegreeToRad(-90.0)
@@ -646,9 +648,16 @@ Public Class ReadIFC
             Dim cm As XbimMatrix3D = cartMatrix
 
             'Global placement zusammenbauen - return type is ifc axis2placement 3d
-            Dim m_x As XbimVector3D = CType(CType(CType(CType(product.ObjectPlacement, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).P(0)
-            Dim m_y As XbimVector3D = CType(CType(CType(CType(product.ObjectPlacement, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).P(1)
-            Dim m_z As XbimVector3D = CType(CType(CType(CType(product.ObjectPlacement, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).P(2)
+            ' The axes stay zero, and so match none of the turns below, when the product's
+            ' placement is not two local placements deep.
+            Dim m_x, m_y, m_z As XbimVector3D
+            Try
+                m_x = CType(CType(CType(CType(product.ObjectPlacement, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).P(0)
+                m_y = CType(CType(CType(CType(product.ObjectPlacement, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).P(1)
+                m_z = CType(CType(CType(CType(product.ObjectPlacement, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).PlacementRelTo, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).P(2)
+            Catch ex As Exception
+
+            End Try
             Dim rd As Double = 1
             ' rd stays 1 when the product's own placement has no readable RefDirection.
             Try
@@ -709,11 +718,9 @@ Public Class ReadIFC
                 cm.OffsetY = hZ
             Else
                 ' For every other orientation only the X offset is scaled by the product's
-                ' RefDirection.X, and Y is left as it is. This read is not guarded the way rd is
-                ' above, so a missing RefDirection ends in the outer Catch and the method returns
-                ' Nothing.
+                ' RefDirection.X (rd), and Y is left as it is.
                 Debug.Print("XX")
-                cm.OffsetX = cm.OffsetX * CType(CType(product.ObjectPlacement, IfcLocalPlacement).RelativePlacement, IfcAxis2Placement3D).RefDirection.X
+                cm.OffsetX = cm.OffsetX * rd
             End If
 
 
@@ -884,7 +891,7 @@ Public Class ReadIFC
             Next
 
 
-            If TypeOf child Is IIfcBuildingStorey Then
+            If TypeOf child.Entity Is IIfcBuildingStorey Then
                 Continue For
             End If
 

@@ -109,7 +109,7 @@ Public Class TORTERIOIfcStore
             IFCHelper.AddElement(Building, Ifc_Space)
             IFCHelper.Transaction.Submit(txn)
         Catch ex As Exception
-            ' Nothing
+            Throw
         Finally
             ' Disposed on every path, so no transaction stays open for the next add call.
             If Not txn Is Nothing Then
@@ -121,8 +121,8 @@ Public Class TORTERIOIfcStore
 
     Public Sub addWall(BuildingName As String, ByRef Poly As GeomKernel.TORTERIOPolygon, ElevMin As Double, ElevMax As Double, ByRef Properties As Dictionary(Of String, String))
         If Poly Is Nothing OrElse Poly.Points Is Nothing OrElse Poly.Points.Count < 3 Then Throw New Exception("Polygon invalid")
-        ' Because the absolute difference is tested, only equal elevations are rejected.
-        If Math.Abs(ElevMax - ElevMin) <= 0.0 Then Throw New Exception("Height invalid (<= 0.0)")
+        ' Rejecting ElevMin >= ElevMax keeps the extrusion depth ElevMax - ElevMin positive.
+        If ElevMax - ElevMin <= 0.0 Then Throw New Exception("Height invalid (<= 0.0)")
         Dim Building As IfcBuilding = getBuilding(BuildingName)
         If Building Is Nothing Then Throw New Exception("Building-Name invalid")
         Dim txn As ITransaction = Nothing
@@ -152,7 +152,7 @@ Public Class TORTERIOIfcStore
             IFCHelper.AddElement(Building, Ifc_Wall)
             IFCHelper.Transaction.Submit(txn)
         Catch ex As Exception
-            ' Nothing
+            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -189,7 +189,7 @@ Public Class TORTERIOIfcStore
             IFCHelper.AddElement(Building, Ifc_Door)
             IFCHelper.Transaction.Submit(txn)
         Catch ex As Exception
-            ' Nothing
+            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -226,7 +226,7 @@ Public Class TORTERIOIfcStore
             IFCHelper.AddElement(Building, Ifc_Window)
             IFCHelper.Transaction.Submit(txn)
         Catch ex As Exception
-            ' Nothing
+            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -263,7 +263,7 @@ Public Class TORTERIOIfcStore
             IFCHelper.AddElement(Building, Ifc_Slab)
             IFCHelper.Transaction.Submit(txn)
         Catch ex As Exception
-            ' Nothing
+            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -289,7 +289,7 @@ Public Class TORTERIOIfcStore
             IFCHelper.AddElement(Building, Ifc_IfcBuildingElementProxy)
             IFCHelper.Transaction.Submit(txn)
         Catch ex As Exception
-            ' Nothing
+            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()

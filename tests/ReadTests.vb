@@ -65,6 +65,12 @@ Public Class ReadTests
         Assert.Equal("0,0,4 1,0,4 0,1,4", Pts(Named(read, IFCHelper.ElementType.Wall, "Brep")))
         Assert.Equal("0,0,3 1,0,3 0,1,3", Pts(read(IFCHelper.ElementType.Window).Single))
         Assert.Equal("21,2,3 22,2,3 21,3,3", Pts(Named(read, IFCHelper.ElementType.ElementProxy, "Map")))
+        ' A mapped item on a placement one level deep without RefDirection; an arc on a circle without RefDirection.
+        Dim shallow = ReadIFC.ReadIFC2D(IO.Path.Combine("data", "shallow.ifc"))
+        Assert.Equal("1,2,3 2,2,3 1,3,3", Pts(Named(shallow, IFCHelper.ElementType.ElementProxy, "Map")))
+        Dim quarter = Named(shallow, IFCHelper.ElementType.ElementProxy, "Arc").Polygons.Single.Segments.Single
+        Assert.Equal(New XbimPoint3D(1, 0, 3), quarter.Center)
+        Assert.Equal(Math.PI / 2, quarter.EndAngle, 9)
     End Sub
 
 End Class
