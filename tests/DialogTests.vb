@@ -1,4 +1,4 @@
-''' <summary> Jobs 12 and 13: the storey dialog and the property lookup by name. </summary>
+''' <summary> The storey dialog and the property lookup by name. </summary>
 Public Class DialogTests
 
     Private Shared Function Storeys() As List(Of IfcBuildingStorey)

@@ -1,4 +1,4 @@
-''' <summary> Job 9 and the IFC files that the stand-in writes and reads. </summary>
+''' <summary> Saving a model, and the IFC files that the stand-in writes and reads. </summary>
 Public Class FileTests
 
     Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "torterio-files")

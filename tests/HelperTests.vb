@@ -1,4 +1,4 @@
-''' <summary> Jobs 13-19 and 22-25: IFCHelper's model edits and look-ups, and the geometry helpers. </summary>
+''' <summary> IFCHelper's model edits and look-ups, and the geometry helpers. </summary>
 Public Class HelperTests
 
     <Fact>

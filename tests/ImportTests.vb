@@ -1,4 +1,4 @@
-''' <summary> Jobs 18, 20 and 21: relating openings and copying named elements from other IFC files. </summary>
+''' <summary> Relating openings and copying named elements from other IFC files. </summary>
 Public Class ImportTests
 
     ''' <summary> A proxy 'Stuhl 1' (faceted brep, property sets Pset_A and Pset_B) typed by the proxy type 'Stuhl'. </summary>

@@ -1,4 +1,4 @@
-''' <summary> Jobs 10 and 11: an IFC file read back storey by storey as 2D polygons. </summary>
+''' <summary> An IFC file read back storey by storey as 2D polygons. </summary>
 Public Class ReadTests
 
     Private Shared ReadOnly File As String = IO.Path.Combine("data", "read.ifc")

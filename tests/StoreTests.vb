@@ -1,4 +1,4 @@
-''' <summary> Jobs 1-8: the model that TORTERIOIfcStore builds. </summary>
+''' <summary> The model that TORTERIOIfcStore builds. </summary>
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 Public Class StoreTests
 
