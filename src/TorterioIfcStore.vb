@@ -105,11 +105,9 @@ Public Class TORTERIOIfcStore
             End If
             ' This call is made even when Properties is Nothing, unlike in addDoor, addWindow and
             ' addSlab.
-            IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Space, "TORTERIO", Properties)
+            IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Space, IFCHelper.TORTERIO_PropertySetName, Properties)
             IFCHelper.AddElement(Building, Ifc_Space)
             IFCHelper.Transaction.Submit(txn)
-        Catch ex As Exception
-            Throw
         Finally
             ' Disposed on every path, so no transaction stays open for the next add call.
             If Not txn Is Nothing Then
@@ -148,11 +146,9 @@ Public Class TORTERIOIfcStore
                 Dim WallName As String = "TORTERIO_FM_WAND"
                 Ifc_Wall.Name = WallName
             End If
-            IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Wall, "TORTERIO", Properties)
+            IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Wall, IFCHelper.TORTERIO_PropertySetName, Properties)
             IFCHelper.AddElement(Building, Ifc_Wall)
             IFCHelper.Transaction.Submit(txn)
-        Catch ex As Exception
-            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -184,12 +180,10 @@ Public Class TORTERIOIfcStore
             Dim Ifc_IfcProductDefinitionShape As IfcProductDefinitionShape = IFCHelper.Create.IfcProductDefinitionShape(m_IfcStore, Height, PolyPoints, profilePosition)
             Dim Ifc_Door As IfcDoor = IFCHelper.Create.Door(m_IfcStore, Ifc_IfcProductDefinitionShape, Nothing, "IFCDoor")
             If Not Properties Is Nothing Then
-                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Door, "TORTERIO", Properties)
+                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Door, IFCHelper.TORTERIO_PropertySetName, Properties)
             End If
             IFCHelper.AddElement(Building, Ifc_Door)
             IFCHelper.Transaction.Submit(txn)
-        Catch ex As Exception
-            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -221,12 +215,10 @@ Public Class TORTERIOIfcStore
             Dim Ifc_IfcProductDefinitionShape As IfcProductDefinitionShape = IFCHelper.Create.IfcProductDefinitionShape(m_IfcStore, Height, PolyPoints, profilePosition)
             Dim Ifc_Window As IfcWindow = IFCHelper.Create.Window(m_IfcStore, Ifc_IfcProductDefinitionShape, Nothing, "IFCWindow")
             If Not Properties Is Nothing Then
-                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Window, "TORTERIO", Properties)
+                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Window, IFCHelper.TORTERIO_PropertySetName, Properties)
             End If
             IFCHelper.AddElement(Building, Ifc_Window)
             IFCHelper.Transaction.Submit(txn)
-        Catch ex As Exception
-            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -258,12 +250,10 @@ Public Class TORTERIOIfcStore
             Dim Ifc_IfcProductDefinitionShape As IfcProductDefinitionShape = IFCHelper.Create.IfcProductDefinitionShape(m_IfcStore, Height, PolyPoints, profilePosition)
             Dim Ifc_Slab As IfcSlab = IFCHelper.Create.Slab(m_IfcStore, Ifc_IfcProductDefinitionShape, Nothing, "IFCSlab")
             If Not Properties Is Nothing Then
-                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Slab, "TORTERIO", Properties)
+                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_Slab, IFCHelper.TORTERIO_PropertySetName, Properties)
             End If
             IFCHelper.AddElement(Building, Ifc_Slab)
             IFCHelper.Transaction.Submit(txn)
-        Catch ex As Exception
-            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
@@ -284,12 +274,10 @@ Public Class TORTERIOIfcStore
             Dim Ifc_IfcProductDefinitionShape As IfcProductDefinitionShape = IFCHelper.Create.IfcProductDefinitionShape(m_IfcStore, 1.2, 0.8, Height, Insertpoint, 0.0)
             Dim Ifc_IfcBuildingElementProxy As IfcBuildingElementProxy = IFCHelper.Create.ElementProxy(m_IfcStore, Ifc_IfcProductDefinitionShape, Nothing, "A Standard IFCElement", 0.0)
             If Not Properties Is Nothing Then
-                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_IfcBuildingElementProxy, "TORTERIO", Properties)
+                IFCHelper.Create.AddProductProperties(m_IfcStore, Ifc_IfcBuildingElementProxy, IFCHelper.TORTERIO_PropertySetName, Properties)
             End If
             IFCHelper.AddElement(Building, Ifc_IfcBuildingElementProxy)
             IFCHelper.Transaction.Submit(txn)
-        Catch ex As Exception
-            Throw
         Finally
             If Not txn Is Nothing Then
                 txn.Dispose()
