@@ -28,7 +28,6 @@ Public Class ReadIFC
         Dim ls As New Dictionary(Of IIfcBuildingStorey, List(Of Xbim.Common.IPersistEntity))
 
         Dim bldstoreys = ifcstore.Instances.OfType(Of IIfcBuildingStorey)
-        Dim allChildren As New List(Of Xbim.Common.IPersistEntity)
         For Each currentstorey As IIfcBuildingStorey In bldstoreys
 
 
@@ -42,8 +41,6 @@ Public Class ReadIFC
             Dim distinctList = result.Distinct.ToList
 
             ls.Add(currentstorey, distinctList)
-
-            Continue For
 
         Next
 
@@ -69,8 +66,6 @@ Public Class ReadIFC
             'alle spatials durchgehen und eigenen punkt mit höhenangabe festlegen
             Dim allStoreyChilds = GetAllElementsStoreyChilds(m)
 
-            Dim cnt As Integer = 0
-
             'storeyOffsetY - alle elemente von einem geschoss bekommen diese y-verschiebung - so können mehrere geschosse in die zeichnungsebene verschoben werden und sind so übersichtlicher
             Dim storeyOffsetY As Double = 0.0
 
@@ -87,8 +82,6 @@ Public Class ReadIFC
                 ' the end of the loop.
                 If childs?.Count > 0 Then
 
-                    cnt += 1
-
                     For Each childEntity As Object In childs
                         Try
                             ' Each child must be an Ifc2x3 IfcProduct. Any other entity fails this
@@ -97,8 +90,6 @@ Public Class ReadIFC
                             Dim product As IfcProduct = childEntity
 
                             'welche typen sollen exportiert werden?
-                            Dim create As Boolean = True
-
                             ' With typeFilter Nothing or empty, neither side is True, so every
                             ' type passes. Otherwise only the exact runtime types in the list
                             ' pass, and subclasses are not matched.
@@ -116,7 +107,7 @@ Public Class ReadIFC
                                 ifcdict.Item(product.GetType()).Add(product.EntityLabel, product)
                             End If
 
-                            If create AndAlso product?.Representation IsNot Nothing Then
+                            If product?.Representation IsNot Nothing Then
 
                                 Dim trafo = graph(product)
 
@@ -370,8 +361,6 @@ Public Class ReadIFC
         'dir zu width und depth bestimmen
         Dim vpath As XbimVector3D = XbimVector3D.Multiply(areaSolid.Depth, IFCHelper.Convert.IFCDirectionToVector3d(areaSolid.ExtrudedDirection))
 
-        Dim dist = 0.0
-
         ' Only X and Y of the solid's position enter this matrix; its Z and axis directions are
         ' not used. It is combined with the incoming matrix as zmatrix * matrix.
         Dim zmatrix As New XbimMatrix3D
@@ -387,8 +376,6 @@ Public Class ReadIFC
             'dabei die werte von der matrix verwenden pro Punkt - aber nur x und y - z wird 0.0 verwendet
 
             Dim ifcProfile As IfcArbitraryClosedProfileDef = areaSolid.SweptArea
-
-            Dim outerCurveType As Integer = 0
 
             If TypeOf ifcProfile.OuterCurve Is IfcCompositeCurve Then
 
@@ -526,7 +513,7 @@ Public Class ReadIFC
                         Dim basisCircle As IfcCircle = CType(tp.BasisCurve, IfcCircle)
                         Dim basisAxis As IfcAxis2Placement2D = CType(basisCircle.Position, IfcAxis2Placement2D)
 
-                        Dim centerP As XbimPoint3D = matrix.Transform(IFCHelper.Convert.IFCCartPointToIfcPoint3d(CType(basisAxis, IfcPlacement).Location))
+                        Dim centerP As XbimPoint3D = matrix.Transform(IFCHelper.Convert.IFCCartPointToIfcPoint3d(basisAxis.Location))
 
                         Dim startWinkel As Double = 0.0
                         Dim endWinkel As Double = 0.0
@@ -549,13 +536,13 @@ Public Class ReadIFC
                         ' This needs an exact match. A RefDirection of (-1, 0) adds 180° to both
                         ' angles, one of (0, -1) adds -90°, and any other direction, or none,
                         ' leaves the angles unchanged.
-                        If CType(basisCircle.Position, IfcAxis2Placement2D).RefDirection?.X = -1 Then
+                        If basisAxis.RefDirection?.X = -1 Then
                             'oben oder unten links - umdrehen um 180° = pi im rad
                             startWinkel += IFCMath.DegreeToRad(180.0)
                             endWinkel += IFCMath.DegreeToRad(180.0)
                         End If
 
-                        If CType(basisCircle.Position, IfcAxis2Placement2D).RefDirection?.Y = -1 Then
+                        If basisAxis.RefDirection?.Y = -1 Then
                             'rechts
                             startWinkel += IFCMath.DegreeToRad(-90.0)
                             endWinkel += IFCMath.DegreeToRad(-90.0)
@@ -700,22 +687,22 @@ Public Class ReadIFC
                 ' rounding in the file sends the placement to the Else branch. Each case turns the
                 ' mapping offset a quarter turn. Here (X, Y) becomes (Y, -X), so an offset of (3,
                 ' 4) becomes (4, -3).
-                Dim help As Double = cm.OffsetY
-                Dim hZ As Double = cm.OffsetX * -1
-                cm.OffsetX = help
-                cm.OffsetY = hZ
+                Dim offsetX As Double = cm.OffsetY
+                Dim offsetY As Double = cm.OffsetX * -1
+                cm.OffsetX = offsetX
+                cm.OffsetY = offsetY
             ElseIf (m_x.X = 0 AndAlso m_x.Y = 1 AndAlso m_y.X = -1 AndAlso m_y.Y = 0) And rd = 1 Then
                 ' Here (X, Y) becomes (-Y, X), so an offset of (3, 4) becomes (-4, 3).
-                Dim help As Double = cm.OffsetY * -1
-                Dim hZ As Double = cm.OffsetX
-                cm.OffsetX = help
-                cm.OffsetY = hZ
+                Dim offsetX As Double = cm.OffsetY * -1
+                Dim offsetY As Double = cm.OffsetX
+                cm.OffsetX = offsetX
+                cm.OffsetY = offsetY
             ElseIf (m_x.X = 0 AndAlso m_x.Y = -1 AndAlso m_y.X = 1 AndAlso m_y.Y = 0) And rd = 1 Then
                 ' This is the same turn as the first case: an offset of (3, 4) becomes (4, -3).
-                Dim help As Double = cm.OffsetY
-                Dim hZ As Double = cm.OffsetX * -1
-                cm.OffsetX = help
-                cm.OffsetY = hZ
+                Dim offsetX As Double = cm.OffsetY
+                Dim offsetY As Double = cm.OffsetX * -1
+                cm.OffsetX = offsetX
+                cm.OffsetY = offsetY
             Else
                 ' For every other orientation only the X offset is scaled by the product's
                 ' RefDirection.X (rd), and Y is left as it is.
@@ -728,8 +715,6 @@ Public Class ReadIFC
             ' every item of the mapped source is drawn with this one matrix.
             Dim matrixFinally As XbimMatrix3D = matrix * cm
 
-            Dim cmtrx As XbimMatrix3D = matrixFinally
-
             If Not item.MappingSource Is Nothing AndAlso Not item.MappingSource.MappedRepresentation Is Nothing AndAlso Not item.MappingSource.MappedRepresentation.Items Is Nothing Then
 
                 For Each i As IfcRepresentationItem In item.MappingSource.MappedRepresentation.Items
@@ -740,29 +725,27 @@ Public Class ReadIFC
                         If TypeOf i Is Xbim.Ifc2x3.GeometricModelResource.IfcFacetedBrep Then
 
                             Dim brep As Xbim.Ifc2x3.GeometricModelResource.IfcFacetedBrep = i
-                            Dim polys As List(Of TorterioPolygon) = IfcBrepToPolys(product, brep, cmtrx)
+                            Dim polys As List(Of TorterioPolygon) = IfcBrepToPolys(product, brep, matrixFinally)
                             If polys?.Count > 0 Then
                                 IfcMappedItemToPolys.AddRange(polys)
                             End If
 
                         ElseIf TypeOf i Is Xbim.Ifc2x3.GeometricModelResource.IfcExtrudedAreaSolid Then
                             Dim areaSolid As IIfcExtrudedAreaSolid = i
-                            Dim polys As List(Of TorterioPolygon) = IfcAreaSolidToPolys(product, areaSolid, cmtrx)
+                            Dim polys As List(Of TorterioPolygon) = IfcAreaSolidToPolys(product, areaSolid, matrixFinally)
                             If polys?.Count > 0 Then
                                 IfcMappedItemToPolys.AddRange(polys)
                             End If
 
                         ElseIf TypeOf i Is Xbim.Ifc2x3.GeometricModelResource.IfcShellBasedSurfaceModel Then
 
-                            Dim polys As List(Of TorterioPolygon) = IfcShellBasedSurfaceModelToPolys(product, i, cmtrx)
+                            Dim polys As List(Of TorterioPolygon) = IfcShellBasedSurfaceModelToPolys(product, i, matrixFinally)
                             If polys?.Count > 0 Then
                                 IfcMappedItemToPolys.AddRange(polys)
                             End If
 
                         ElseIf TypeOf i Is Xbim.Ifc2x3.GeometricModelResource.IfcFaceBasedSurfaceModel Then
-                            Dim test As Xbim.Ifc2x3.GeometricModelResource.IfcFaceBasedSurfaceModel = i
-
-                            Dim polys As List(Of TorterioPolygon) = IfcFaceBasedSurfaceModelToPolys(product, i, cmtrx)
+                            Dim polys As List(Of TorterioPolygon) = IfcFaceBasedSurfaceModelToPolys(product, i, matrixFinally)
                             If polys?.Count > 0 Then
                                 IfcMappedItemToPolys.AddRange(polys)
                             End If
@@ -772,7 +755,7 @@ Public Class ReadIFC
                             Continue For
 
                         Else
-                            Dim ud As Integer = 1 'unknown representation
+                            'unknown representation
                         End If
                     End If
                 Next
@@ -821,8 +804,6 @@ Public Class ReadIFC
                             polys.AddRange(IfcFaceToCad(product, f, matrix))
                         Next
 
-                    Else
-                        Dim ud As Integer = 1
                     End If
                 End If
             Next
