@@ -1096,14 +1096,14 @@ Public Class IFCHelper
             color.Green = elementColor.G / 255
             color.Blue = elementColor.B / 255
 
-            Dim SurfaceStyle = store.Instances.New(Of IfcSurfaceStyleRendering)
-            SurfaceStyle.SurfaceColour = color
+            Dim SurfaceRendering = store.Instances.New(Of IfcSurfaceStyleRendering)
+            SurfaceRendering.SurfaceColour = color
 
-            Dim SurfaceStyle2 = store.Instances.New(Of IfcSurfaceStyle)
-            SurfaceStyle2.Styles.Add(SurfaceStyle)
+            Dim SurfaceStyle = store.Instances.New(Of IfcSurfaceStyle)
+            SurfaceStyle.Styles.Add(SurfaceRendering)
 
             Dim PresentationStyleAssignment = store.Instances.New(Of IfcPresentationStyleAssignment)
-            PresentationStyleAssignment.Styles.Add(SurfaceStyle2)
+            PresentationStyleAssignment.Styles.Add(SurfaceStyle)
 
             Dim StyledItem = store.Instances.New(Of IfcStyledItem)
             StyledItem.Item = representationItem
@@ -1428,11 +1428,7 @@ Public Class IFCHelper
             If store IsNot Nothing AndAlso propertyName IsNot String.Empty Then
                 result = store.Instances.New(Of IfcPropertySingleValue)()
                 result.Name = propertyName
-                If value Is Nothing Then
-                    result.NominalValue = New IfcLabel(value)
-                Else
-                    result.NominalValue = New IfcLabel(value.ToString)
-                End If
+                result.NominalValue = New IfcLabel(value)
             End If
             Return result
         End Function
